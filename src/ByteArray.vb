@@ -165,7 +165,7 @@ Public Class ByteArray
         Return BitConverter.ToUInt32(bytes, 0)
     End Function
 
-    Public Function ReadInt() As UInteger
+    Public Function ReadInt() As Integer
         Dim bytes As Byte() = New Byte(3) {}
         ms.Read(bytes, 0, bytes.Length)
         Return BitConverter.ToInt32(bytes, 0)

@@ -52,7 +52,7 @@ Public Class Serializer
         ' inline checks for Boolean, Byte, Integer and String have failed.
         otherWriteTypeDic.Add(GetType(SByte), Sub(buf, obj)
                                                  buf.WriteByte(ObjectFlag.int8)
-                                                 buf.WriteByte(obj)
+                                                 buf.WriteByte(CByte(CSByte(obj) And &HFF))
                                              End Sub)
         otherWriteTypeDic.Add(GetType(Int16), Sub(buf, obj)
                                                   buf.WriteByte(ObjectFlag.int16)
@@ -202,7 +202,7 @@ Public Class Serializer
                 Dim btp As Type = [Enum].GetUnderlyingType(tp)
                 If btp Is GetType(Long) OrElse btp Is GetType(UInteger) OrElse btp Is GetType(ULong) Then
                     ms.WriteByte(ObjectFlag.uint64)
-                    ms.WriteUInt(CUInt(CULng(o)))
+                    ms.WriteUInt64(CULng(o))
 
                 Else
                     ms.WriteByte(ObjectFlag.int32)
@@ -239,7 +239,8 @@ Public Class Serializer
                 Return b.ReadByte()
 
             Case ObjectFlag.int8
-                Return CType(b.ReadByte(), SByte)
+                Dim v As Integer = b.ReadByte()
+                Return CSByte(If(v > 127, v - 256, v))
 
             Case ObjectFlag.bool
                 Return b.readBool()
@@ -267,6 +268,9 @@ Public Class Serializer
 
             Case ObjectFlag.M_String
                 Return b.ReadString()
+
+            Case ObjectFlag.M_Char
+                Return CChar(b.ReadString())
 
             Case ObjectFlag.single
                 Return b.ReadSingle()
@@ -429,7 +433,9 @@ Public Class Serializer
                     Next
                     Return dic
                 Else
-                    Dim dic = Activator.CreateInstance(tp)
+                    ' A type with no parameterless constructor, such as an anonymous type, is created
+                    ' without running any constructor.
+                    Dim dic = If(tp.GetConstructor(Type.EmptyTypes) Is Nothing, RuntimeHelpers.GetUninitializedObject(tp), Activator.CreateInstance(tp))
                     For i As Integer = 0 To cnt - 1
                         Dim key As String = b.ReadString()
                         ' Names are matched case-sensitively against tp's public properties.
