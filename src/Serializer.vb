@@ -82,7 +82,7 @@ Public Class Serializer
                                                   ' Only whole seconds are kept: a time of
                                                   ' 10:15:30.750 is written as "…10:15:30", and its
                                                   ' Kind is not stored either.
-                                                  buf.WriteString(CDate(obj).ToString("yyyy-MM-dd HH:mm:ss"))
+                                                  buf.WriteString(CDate(obj).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
                                               End Sub)
         otherWriteTypeDic.Add(GetType(Char), Sub(buf, obj)
                                                  buf.WriteByte(ObjectFlag.M_Char)
@@ -200,7 +200,10 @@ Public Class Serializer
                 ' becomes flag int32 plus varint 3, and reads back as a plain Integer when no type
                 ' hint is given.
                 Dim btp As Type = [Enum].GetUnderlyingType(tp)
-                If btp Is GetType(Long) OrElse btp Is GetType(UInteger) OrElse btp Is GetType(ULong) Then
+                If btp Is GetType(Long) Then
+                    ms.WriteByte(ObjectFlag.int64)
+                    ms.WriteInt64(CLng(o))
+                ElseIf btp Is GetType(UInteger) OrElse btp Is GetType(ULong) Then
                     ms.WriteByte(ObjectFlag.uint64)
                     ms.WriteUInt64(CULng(o))
 
@@ -279,8 +282,8 @@ Public Class Serializer
                 Return b.ReadDouble()
 
             Case ObjectFlag.M_Date
-                ' CDate parses the stored text using the current culture's rules.
-                Return CDate(b.ReadString())
+                ' The text is written and parsed with the invariant culture, so any culture reads it.
+                Return Date.Parse(b.ReadString(), Globalization.CultureInfo.InvariantCulture)
 
 
             Case ObjectFlag.M_Color
@@ -308,8 +311,9 @@ Public Class Serializer
         Dim flag As ObjectFlag = CType(b.ReadByte(), ObjectFlag)
         Dim o = ReadData(b, flag)
         ' Boxed scalars such as False or 0 are not Nothing, so every scalar returns here; only
-        ' Null, containers and unknown flags continue.
-        If o IsNot Nothing Then Return o
+        ' Null, containers and unknown flags continue. With an enum type as the hint, the number
+        ' comes back as that enum.
+        If o IsNot Nothing Then Return If(tp IsNot Nothing AndAlso tp.IsEnum, [Enum].ToObject(tp, o), o)
         Select Case flag
             Case ObjectFlag.Null
                 Return Nothing

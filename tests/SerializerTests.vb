@@ -4,13 +4,14 @@ Imports System.IO
 Imports Xunit
 
 Public Class SerializerTests
-    Public Enum Level
+    Public Enum Level As Byte
         Low = 1
         High = 2
     End Enum
 
     Public Enum Big As Long
         Huge = 5000000000
+        Below = -1
     End Enum
 
     Public Class Child
@@ -57,7 +58,7 @@ Public Class SerializerTests
         Assert.Null(RoundTrip(DBNull.Value))
         Assert.Equal(2, RoundTrip(Level.High))
         ' A Char or an eight-byte enum must leave the values after it aligned.
-        Assert.Equal(New Object() {"q"c, CULng(Big.Huge), "after"}, RoundTrip(New Object() {"q"c, Big.Huge, "after"}))
+        Assert.Equal(New Object() {"q"c, 5000000000L, -1L, "after"}, RoundTrip(New Object() {"q"c, Big.Huge, Big.Below, "after"}))
 
         Using buf As New ByteArray()
             buf.WriteInt(-7)
