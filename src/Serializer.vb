@@ -173,7 +173,7 @@ Public Class Serializer
             ms.WriteVarInt(dic.Count)
             ' Entries are written as alternating key and value, each with its own flag, so keys
             ' may be of any supported type.
-            For Each entry As DictionaryEntry In CType(o, IDictionary)
+            For Each entry As DictionaryEntry In dic
                 WriteObject(ms, entry.Key)
                 WriteObject(ms, entry.Value)
             Next
@@ -181,7 +181,7 @@ Public Class Serializer
             Dim dic As IDictionary = o
             ms.WriteByte(ObjectFlag.IDictionary)
             ms.WriteVarInt(dic.Count)
-            For Each entry As DictionaryEntry In CType(o, IDictionary)
+            For Each entry As DictionaryEntry In dic
                 WriteObject(ms, entry.Key)
                 WriteObject(ms, entry.Value)
             Next
@@ -382,7 +382,7 @@ Public Class Serializer
                 Else
                     ' Without a hint, any dictionary, including one originally of another type, is
                     ' rebuilt as a BObject.
-                    dic = Activator.CreateInstance(GetType(BObject))
+                    dic = New BObject()
                     For i As Integer = 0 To cnt - 1
                         Dim key As Object = DeserializeObject(buf)
                         Dim value As Object = DeserializeObject(buf)
@@ -399,7 +399,7 @@ Public Class Serializer
                     lst = Activator.CreateInstance(tp)
                     itemtp = GetListItemType(tp)
                 Else
-                    lst = Activator.CreateInstance(GetType(List(Of Object)))
+                    lst = New List(Of Object)()
                 End If
                 For i As Integer = 0 To cnt - 1
                     lst.Add(DeserializeObject(buf, itemtp))
@@ -439,7 +439,7 @@ Public Class Serializer
                 Else
                     ' A type with no parameterless constructor, such as an anonymous type, is created
                     ' without running any constructor.
-                    Dim dic = If(tp.GetConstructor(Type.EmptyTypes) Is Nothing, RuntimeHelpers.GetUninitializedObject(tp), Activator.CreateInstance(tp))
+                    Dim obj = If(tp.GetConstructor(Type.EmptyTypes) Is Nothing, RuntimeHelpers.GetUninitializedObject(tp), Activator.CreateInstance(tp))
                     For i As Integer = 0 To cnt - 1
                         Dim key As String = b.ReadString()
                         ' Names are matched case-sensitively against tp's public properties.
@@ -447,15 +447,15 @@ Public Class Serializer
                         Dim pi As Reflection.PropertyInfo = tp.GetProperty(key)
                         If pi IsNot Nothing Then
                             Dim pv = DeserializeObject(buf, pi.PropertyType)
-                            SetPropertyValue(dic, pi, pv)
+                            SetPropertyValue(obj, pi, pv)
                         Else
                             ' The value for an unknown property must still be read, so the stream
                             ' stays aligned for the next name; the result is discarded.
-                            Dim pv = DeserializeObject(buf)
+                            DeserializeObject(buf)
                         End If
 
                     Next
-                    Return dic
+                    Return obj
                 End If
             Case Else
                 Return Nothing
