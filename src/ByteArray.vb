@@ -182,7 +182,7 @@ Public Class ByteArray
             ms.Write(bytes, 0, bytes.Length)
         Else
             ' A single zero byte is the VarInt encoding of length 0.
-            ms.WriteByte(CByte(0))
+            ms.WriteByte(0)
         End If
     End Sub
 
@@ -195,9 +195,9 @@ Public Class ByteArray
 
     Public Sub WriteBool(ByVal b As Boolean)
         If b Then
-            ms.WriteByte(CByte(1))
+            ms.WriteByte(1)
         Else
-            ms.WriteByte(CByte(0))
+            ms.WriteByte(0)
         End If
     End Sub
 
